@@ -1,0 +1,3 @@
+Public Class Information
+    Public Const Protocol_Code As Integer = 7
+End Class

@@ -1,0 +1,24 @@
+Imports System
+
+''' <summary>
+''' Layout: type byte, then a 4-byte game index read through ReverseBytes, 5 bytes in all. Any
+''' Int32 is accepted, negatives included.
+''' </summary>
+Public Class LaunchGame : Implements INDCMessage
+    Public GameIndex As Integer = 0
+    Public Sub New(ByVal gIndex As Integer)
+        GameIndex = gIndex
+    End Sub
+    Public Shared Function FromBytes(ByVal bytes() As Byte, _
+                Optional ByVal start As Integer = 0)
+        start += 1
+        Return New LaunchGame(BitConverter.ToInt32(NDCProtocol.ByteManipulator.ReverseBytes(bytes, start, 4), 0))
+    End Function
+    Function GetBytesCount() As Integer Implements INDCMessage.GetBytesCount
+        Return 5
+    End Function
+
+    Function GetMessageType() As MessageType Implements INDCMessage.GetMessageType
+        Return MessageType.LaunchGame
+    End Function
+End Class

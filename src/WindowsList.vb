@@ -1,0 +1,12 @@
+''' <summary>
+''' Sent as strings followed by SelectedIndex, per OutgoingSelectionList.
+''' </summary>
+Public Class WindowsList : Inherits OutgoingSelectionList
+
+    Public Sub New()
+        MyBase.New()
+    End Sub
+    Public Overrides Function GetMessageType() As MessageType
+        Return MessageType.WindowsList
+    End Function
+End Class
