@@ -45,7 +45,7 @@ Public Structure WindowMessage
             Throw New ArgumentOutOfRangeException("bytes", "Argument length exceeds the message size.")
         End If
 
-        Dim arg(argLen) As Byte
+        Dim arg(argLen - 1) As Byte
         If argLen > 0 Then
             Array.ConstrainedCopy(bytes, start + 1 + 4, arg, 0, argLen)
         End If
