@@ -93,7 +93,7 @@ Public Class NDCHost
     Public Sub StopListening()
         Me.Listening = False
         Me.Server.Stop()
-        For Each Client As NDCClient In Me.Clients.Values
+        For Each Client As NDCClient In New ArrayList(Me.Clients.Values)
             Client.Disconnect()
         Next
     End Sub
