@@ -10,6 +10,7 @@ Public Class NDCHost
     Private Context As Threading.SynchronizationContext
     Private WithEvents Clients As Hashtable
     Public DiscoverTimer As Integer = 3000
+    Public DiscoverAddress As IPAddress = IPAddress.Broadcast
     Private AllowDiscover As Boolean = False
 
     Public Sub New(ByVal TCPPort As Integer, ByVal UDPPort As Integer)
@@ -71,7 +72,7 @@ Public Class NDCHost
     Private Sub Discover_Thread()
         While Me.AllowDiscover
             Dim Server_ID() As Byte = {CType(255, Byte), CType(255, Byte), CType(255, Byte), CType(NDCProtocol.Information.Protocol_Code, Byte)}
-            Me.UDPListener.Send(Server_ID, 4, New System.Net.IPEndPoint(IPAddress.Broadcast, Me.UDPListenPort))
+            Me.UDPListener.Send(Server_ID, 4, New System.Net.IPEndPoint(Me.DiscoverAddress, Me.UDPListenPort))
             System.Threading.Thread.Sleep(Me.DiscoverTimer)
 
         End While
