@@ -139,7 +139,7 @@ Public Class NDCHost
             Dim IP As New IPEndPoint(IPAddress.Any, Me.UDPListenPort)
             Dim Data() As Byte = Me.UDPListener.Receive(IP)
             If Data(0) <> 255 Then
-                For Each Client As NDCClient In Me.ConnectedClients.Values
+                For Each Client As NDCClient In New ArrayList(Me.ConnectedClients.Values)
                     Dim ClientIP As String = Client.Client.Client.RemoteEndPoint.ToString
                     ClientIP = ClientIP.Remove(ClientIP.IndexOf(":"))
                     If ClientIP = IP.Address.ToString Then
