@@ -136,20 +136,25 @@ Public Class NDCHost
     Private Sub UDPListenThread()
 
         While Me.Listening
-            Dim IP As New IPEndPoint(IPAddress.Any, Me.UDPListenPort)
-            Dim Data() As Byte = Me.UDPListener.Receive(IP)
-            If Data(0) <> 255 Then
-                For Each Client As NDCClient In New ArrayList(Me.ConnectedClients.Values)
-                    Dim ClientIP As String = Client.Client.Client.RemoteEndPoint.ToString
-                    ClientIP = ClientIP.Remove(ClientIP.IndexOf(":"))
-                    If ClientIP = IP.Address.ToString Then
-                        Client.AnalyzeData(Data)
-                    End If
-                Next
-            End If
+            Try
+                Dim IP As New IPEndPoint(IPAddress.Any, Me.UDPListenPort)
+                Dim Data() As Byte = Me.UDPListener.Receive(IP)
+                If Data(0) <> 255 Then
+                    For Each Client As NDCClient In New ArrayList(Me.ConnectedClients.Values)
+                        Dim ClientIP As String = Client.Client.Client.RemoteEndPoint.ToString
+                        ClientIP = ClientIP.Remove(ClientIP.IndexOf(":"))
+                        If ClientIP = IP.Address.ToString Then
+                            Client.AnalyzeData(Data)
+                        End If
+                    Next
+                End If
 
-            Data = Nothing
-            IP = Nothing
+                Data = Nothing
+                IP = Nothing
+            Catch ex As Exception
+                ' An empty or bad datagram, a socket error, or a phone disposed meanwhile ends
+                ' only this datagram, not the thread.
+            End Try
         End While
     End Sub
 

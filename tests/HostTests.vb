@@ -73,8 +73,9 @@ Public Class HostTests
     Public Sub DecodesUdpInputFromAConnectedPhoneAndIgnoresDiscovery()
         Using h As New HostHarness(42130, 42131), udp As New UdpClient
             Dim phone = h.ConnectPhone()
-            ' Were it not ignored, the discovery datagram would decode as a MouseEvent after its first byte.
-            For Each datagram In {HostHarness.Encode(MessageType.Discovery, MessageType.MouseEvent, CByte(MouseButtons.LeftDown)),
+            ' Were it not ignored, the discovery datagram would decode as a MouseEvent after its first
+            ' byte. An empty datagram must not end the UDP thread.
+            For Each datagram In {New Byte() {}, HostHarness.Encode(MessageType.Discovery, MessageType.MouseEvent, CByte(MouseButtons.LeftDown)),
                                   HostHarness.Encode(MessageType.MouseMoveEvent, 4, -4)}
                 udp.Send(datagram, datagram.Length, "127.0.0.1", 42131)
             Next
