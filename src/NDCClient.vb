@@ -33,6 +33,7 @@ Public Class NDCClient
 
     Private Sub Main()
         Me.IsConnected = True
+        Dim Pending() As Byte = {}
         While Me.IsConnected And Me.Client.Connected
             Try
                 Dim Data(Me.Client.ReceiveBufferSize) As Byte
@@ -41,8 +42,10 @@ Public Class NDCClient
                     If numberOfBytesRead = 0 Then
                         Exit While
                     End If
+                    ' Only the bytes read count, behind those of a message that the last read cut off.
+                    Data = Pending.Concat(Data.Take(numberOfBytesRead)).ToArray
                 End If
-                Me.AnalyzeData(Data)
+                Pending = Data.Skip(Me.AnalyzeData(Data)).ToArray
                 Data = Nothing
             Catch ex As Exception
                 Exit While
@@ -53,9 +56,18 @@ Public Class NDCClient
        Me.Context.Post(AddressOf RaiseDisconnected, Nothing)
     End Sub
 
-    Public Sub AnalyzeData(ByVal Data() As Byte)
+    ''' <summary>
+    ''' Decodes the messages in Data and returns how many bytes they take; a message cut off by
+    ''' the end of Data starts at the returned index.
+    ''' </summary>
+    Public Function AnalyzeData(ByVal Data() As Byte) As Integer
         For i As Integer = 0 To Data.Length - 1
-            Dim Msg As INDCMessage = NDCMessage.FromBytes(Data, i)
+            Dim Msg As INDCMessage
+            Try
+                Msg = NDCMessage.FromBytes(Data, i)
+            Catch ex As IndexOutOfRangeException
+                Return i
+            End Try
             If Msg IsNot Nothing Then
                 Dim raiseEvent_ As Boolean = True
                 Select Case Msg.GetMessageType
@@ -87,7 +99,8 @@ Public Class NDCClient
             End If
             Msg = Nothing
         Next
-    End Sub
+        Return Data.Length
+    End Function
 
     Private isDisposed As Boolean
     Public ReadOnly Property Disposed

@@ -37,6 +37,13 @@ Public Class HostTests
             Dim joystick = h.NextMessage(Of JoystickEvent)(phone.ID)
             Assert.True(joystick.Down)
             Assert.Equal(JoystickButton.Up, joystick.JoystickButton)
+            ' A message cut by the end of a read is decoded whole when its rest arrives.
+            Dim cut As Byte() = HostHarness.Encode(MessageType.TouchEvent, PointerAction.Move, 3, 12.0F, 22.0F)
+            phone.Phone.GetStream.Write(cut, 0, 5)
+            Thread.Sleep(200)
+            phone.Phone.GetStream.Write(cut, 5, cut.Length - 5)
+            touch = h.NextMessage(Of TouchEvent)(phone.ID)
+            Assert.Equal("Move 3 12 22", String.Join(" ", touch.PointerAction, touch.ID, touch.X, touch.Y))
 
             HostHarness.Send(phone.Phone, MessageType.MouseMoveEvent, -5, 7,
                              MessageType.TrackBallEvent, PointerAction.Move, 1, -2,
