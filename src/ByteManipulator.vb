@@ -1,7 +1,7 @@
 Public Class ByteManipulator
     Public Shared Function GetBytes(ByVal bytes As Byte(), ByVal start As Integer, ByVal length As Integer) As Byte()
-        Dim bData(length) As Byte
-        For i As Integer = start To start + length
+        Dim bData(length - 1) As Byte
+        For i As Integer = start To start + length - 1
             bData(i - start) = bytes(i)
         Next
         Return bData

@@ -44,6 +44,7 @@ Public Class HostTests
             phone.Phone.GetStream.Write(cut, 5, cut.Length - 5)
             touch = h.NextMessage(Of TouchEvent)(phone.ID)
             Assert.Equal("Move 3 12 22", String.Join(" ", touch.PointerAction, touch.ID, touch.X, touch.Y))
+            Assert.Equal(New Byte() {3, 4}, ByteManipulator.GetBytes(New Byte() {1, 2, 3, 4}, 2, 2))
 
             HostHarness.Send(phone.Phone, MessageType.MouseMoveEvent, -5, 7,
                              MessageType.TrackBallEvent, PointerAction.Move, 1, -2,
