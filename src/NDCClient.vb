@@ -80,15 +80,17 @@ Public Class NDCClient
                         Me.Context.Post(AddressOf RaiseClientConnected, Nothing)
                     Case MessageType.TouchEvent
                         Dim Touch As TouchEvent = CType(Msg, TouchEvent)
-                        If Touch.PointerAction = PointerAction.Down Then
-                            If Me.TouchPointers.ContainsKey(Touch.ID) = False Then
-                                Me.TouchPointers.Add(Touch.ID, New TouchPointer(CInt(Touch.X), CInt(Touch.Y), My.Computer.Clock.TickCount, Touch.ID))
+                        SyncLock Me.TouchPointers
+                            If Touch.PointerAction = PointerAction.Down Then
+                                If Me.TouchPointers.ContainsKey(Touch.ID) = False Then
+                                    Me.TouchPointers.Add(Touch.ID, New TouchPointer(CInt(Touch.X), CInt(Touch.Y), My.Computer.Clock.TickCount, Touch.ID))
+                                End If
+                            ElseIf Touch.PointerAction = PointerAction.Up Then
+                                If Me.TouchPointers.ContainsKey(Touch.ID) Then
+                                    Me.TouchPointers.Remove(Touch.ID)
+                                End If
                             End If
-                        ElseIf Touch.PointerAction = PointerAction.Up Then
-                            If Me.TouchPointers.ContainsKey(Touch.ID) Then
-                                Me.TouchPointers.Remove(Touch.ID)
-                            End If
-                        End If
+                        End SyncLock
                         Touch = Nothing
                 End Select
                 If raiseEvent_ Then

@@ -18,7 +18,7 @@ Public Class NDCHost
         Me.TCPListenPort = TCPPort
         Me.UDPListenPort = UDPPort
         Me.Server = New TcpListener(IPAddress.Any, Me.TCPListenPort)
-        Me.Clients = New Hashtable
+        Me.Clients = Hashtable.Synchronized(New Hashtable)
         Me.UDPListener = New UdpClient(Me.UDPListenPort)
     End Sub
     Public Property SendBufferSize() As Integer
