@@ -24,17 +24,17 @@ Public Class DeviceInfo
       If start < 0 OrElse bytes.Length - start < 28 Then
          Return Nothing
       End If
-      Dim NumOfAddressBytes As Integer = BitConverter.ToInt32(ByteManipulator.ReverseBytes(bytes, start, 4), 0)
-      If NumOfAddressBytes < 0 OrElse NumOfAddressBytes > bytes.Length - start - 28 Then
+      Dim NumOfModelBytes As Integer = BitConverter.ToInt32(ByteManipulator.ReverseBytes(bytes, start, 4), 0)
+      If NumOfModelBytes < 0 OrElse NumOfModelBytes > bytes.Length - start - 28 Then
          Return Nothing
       End If
-      Dim Model As String = Encoding.ASCII.GetString(bytes, start + 4, NumOfAddressBytes)
-      Dim Server_Code As Integer = BitConverter.ToInt32(ByteManipulator.ReverseBytes(bytes, start + 4 + NumOfAddressBytes, 4), 0)
-      Dim Client_Code As Integer = BitConverter.ToInt32(ByteManipulator.ReverseBytes(bytes, start + 8 + NumOfAddressBytes, 4), 0)
-      Dim Protocol_Code As Integer = BitConverter.ToInt32(ByteManipulator.ReverseBytes(bytes, start + 12 + NumOfAddressBytes, 4), 0)
-      Dim RAM As Integer = BitConverter.ToInt32(ByteManipulator.ReverseBytes(bytes, start + 16 + NumOfAddressBytes, 4), 0)
-      Dim DisplaySize As New Size(BitConverter.ToInt32(ByteManipulator.ReverseBytes(bytes, start + 20 + NumOfAddressBytes, 4), 0), BitConverter.ToInt32(ByteManipulator.ReverseBytes(bytes, start + 24 + NumOfAddressBytes, 4), 0))
-      Return New DeviceInfo(Model, Server_Code, Client_Code, Protocol_Code, RAM, DisplaySize, 28 + NumOfAddressBytes)
+      Dim Model As String = Encoding.ASCII.GetString(bytes, start + 4, NumOfModelBytes)
+      Dim Server_Code As Integer = BitConverter.ToInt32(ByteManipulator.ReverseBytes(bytes, start + 4 + NumOfModelBytes, 4), 0)
+      Dim Client_Code As Integer = BitConverter.ToInt32(ByteManipulator.ReverseBytes(bytes, start + 8 + NumOfModelBytes, 4), 0)
+      Dim Protocol_Code As Integer = BitConverter.ToInt32(ByteManipulator.ReverseBytes(bytes, start + 12 + NumOfModelBytes, 4), 0)
+      Dim RAM As Integer = BitConverter.ToInt32(ByteManipulator.ReverseBytes(bytes, start + 16 + NumOfModelBytes, 4), 0)
+      Dim DisplaySize As New Size(BitConverter.ToInt32(ByteManipulator.ReverseBytes(bytes, start + 20 + NumOfModelBytes, 4), 0), BitConverter.ToInt32(ByteManipulator.ReverseBytes(bytes, start + 24 + NumOfModelBytes, 4), 0))
+      Return New DeviceInfo(Model, Server_Code, Client_Code, Protocol_Code, RAM, DisplaySize, 28 + NumOfModelBytes)
    End Function
 
    Public Function GetBytesCount() As Integer Implements INDCMessage.GetBytesCount

@@ -14,8 +14,8 @@ Public Class NDCClient
     Public PlayerID As Integer = 1
     Public Tag As Object
 
-    Sub New(ByVal NDCClient As TcpClient, ByVal ClientID As Integer, ByVal MainContext As Threading.SynchronizationContext)
-        Me.Client = NDCClient
+    Sub New(ByVal Connection As TcpClient, ByVal ClientID As Integer, ByVal MainContext As Threading.SynchronizationContext)
+        Me.Client = Connection
         Me.ID = ClientID
         Me.netStream = Me.Client.GetStream
         Me.Context = MainContext

@@ -7,8 +7,8 @@ Imports System.Runtime.InteropServices
 ''' </summary>
 Public Class SelectPlayerKeys : Implements INDCMessage
     Public PlayerIndex As Integer = 0
-    Public Sub New(ByVal gIndex As Integer)
-        PlayerIndex = gIndex
+    Public Sub New(ByVal pIndex As Integer)
+        PlayerIndex = pIndex
     End Sub
     Public Shared Function FromBytes(ByVal bytes() As Byte, _
                 Optional ByVal start As Integer = 0)
