@@ -38,7 +38,7 @@ Public Class NDCClient
             Try
                 Dim Data(Me.Client.ReceiveBufferSize) As Byte
                 If Me.netStream.CanRead Then
-                    Dim numberOfBytesRead As Integer = Me.netStream.Read(Data, 0, CInt(Me.Client.ReceiveBufferSize))
+                    Dim numberOfBytesRead As Integer = Me.netStream.Read(Data, 0, Me.Client.ReceiveBufferSize)
                     If numberOfBytesRead = 0 Then
                         Exit While
                     End If

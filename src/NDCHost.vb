@@ -71,7 +71,7 @@ Public Class NDCHost
 
     Private Sub Discover_Thread()
         While Me.AllowDiscover
-            Dim Server_ID() As Byte = {CType(255, Byte), CType(255, Byte), CType(255, Byte), CType(NDCProtocol.Information.Protocol_Code, Byte)}
+            Dim Server_ID() As Byte = {255, 255, 255, NDCProtocol.Information.Protocol_Code}
             Me.UDPListener.Send(Server_ID, 4, New System.Net.IPEndPoint(Me.DiscoverAddress, Me.UDPListenPort))
             System.Threading.Thread.Sleep(Me.DiscoverTimer)
 
@@ -139,7 +139,7 @@ Public Class NDCHost
             Try
                 Dim IP As New IPEndPoint(IPAddress.Any, Me.UDPListenPort)
                 Dim Data() As Byte = Me.UDPListener.Receive(IP)
-                If Data(0) <> 255 Then
+                If Data(0) <> MessageType.Discovery Then
                     For Each Client As NDCClient In New ArrayList(Me.ConnectedClients.Values)
                         Dim ClientIP As String = Client.Client.Client.RemoteEndPoint.ToString
                         ClientIP = ClientIP.Remove(ClientIP.IndexOf(":"))
