@@ -33,9 +33,7 @@ Public Structure JoystickEvent
         ' Layout: type byte, press byte (any nonzero value means down), button code; 3 bytes
         ' in all. The code is cast without a range check, so unknown values pass through.
         start += 1
-        Dim e As New JoystickEvent _
-            (bytes(start), CType(bytes(start + 1), JoystickButton))
-        Return e
+        Return New JoystickEvent(bytes(start), CType(bytes(start + 1), JoystickButton))
     End Function
 #Region "INDCMessage"
     ''' <summary>

@@ -16,12 +16,9 @@ Public Class PlayerKeyDictionary
     ''' </summary>
     ''' <remarks></remarks>
     Private Sub InitializeKeys()
-        Dim joystickButtonEnumerator As System.Collections.IEnumerator = System.Enum.GetValues(GetType(NDCProtocol.JoystickButton)).GetEnumerator
-        Dim button As JoystickButton
-        While joystickButtonEnumerator.MoveNext()
-            button = CByte(joystickButtonEnumerator.Current)
+        For Each button As JoystickButton In System.Enum.GetValues(GetType(NDCProtocol.JoystickButton))
             _keys.Add(button, Keys.None)
-        End While
+        Next
     End Sub
     Public Sub New(ByVal playerID As Integer)
         InitializeKeys()
@@ -132,10 +129,9 @@ Public Class ProcessKeyMap
         doc.Load(filePath) 'Load the XML file
         ' GetElementsByTagName matches descendants at any depth, not only direct children.
         For Each xmlKeymap As XmlElement In doc.GetElementsByTagName("Keymap")
-            Dim keymap_name As String = Nothing, keymap_pname As String = Nothing, keymap_path As String = Nothing
-            keymap_name = xmlKeymap.GetAttribute("name")
-            keymap_pname = xmlKeymap.GetAttribute("process")
-            keymap_path = xmlKeymap.GetAttribute("gamepath")
+            Dim keymap_name As String = xmlKeymap.GetAttribute("name")
+            Dim keymap_pname As String = xmlKeymap.GetAttribute("process")
+            Dim keymap_path As String = xmlKeymap.GetAttribute("gamepath")
             Dim keymap As New ProcessKeyMap(keymap_name, keymap_pname, keymap_path)
             For Each xmlKeys As XmlElement In xmlKeymap.GetElementsByTagName("Keys")
                 Dim playerIndex As Integer = 1

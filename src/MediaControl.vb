@@ -46,8 +46,7 @@ Public Structure MediaControl : Implements INDCMessage
         ' Layout: type byte, press byte (nonzero means down), control code; 3 bytes in all.
         ' The code is cast without a range check.
         start += 1
-        Dim e As New MediaControl(bytes(start), CType(bytes(start + 1), MediaControls))
-        Return e
+        Return New MediaControl(bytes(start), CType(bytes(start + 1), MediaControls))
     End Function
 
     ''' <summary>

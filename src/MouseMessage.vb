@@ -40,8 +40,7 @@ Public Structure MouseEvent
         ' Layout: type byte then one flags byte, 2 bytes in all. The byte is cast without a
         ' range check.
         start += 1
-        Dim e As New MouseEvent(CType(bytes(start), MouseButtons))
-        Return e
+        Return New MouseEvent(CType(bytes(start), MouseButtons))
     End Function
 #Region "INDCMessage"
     Public Function GetBytesCount() As Integer Implements INDCMessage.GetBytesCount

@@ -31,8 +31,7 @@ Public Class MouseMoveEvent
         ' Y starts 4 bytes after X.
         start += 4
         Dim moveY = BitConverter.ToInt32(NDCProtocol.ByteManipulator.ReverseBytes(bytes, start, 4), 0)
-        Dim e As New MouseMoveEvent(moveX, moveY)
-        Return e
+        Return New MouseMoveEvent(moveX, moveY)
     End Function
 #Region "INDCMessage"
     ''' <summary>

@@ -13,8 +13,7 @@ Public Class SelectWindow : Implements INDCMessage
     Public Shared Function FromBytes(ByVal bytes() As Byte, _
                 Optional ByVal start As Integer = 0)
         start += 1
-        Dim e As New SelectWindow(BitConverter.ToInt32(NDCProtocol.ByteManipulator.ReverseBytes(bytes, start, 4), 0))
-        Return e
+        Return New SelectWindow(BitConverter.ToInt32(NDCProtocol.ByteManipulator.ReverseBytes(bytes, start, 4), 0))
     End Function
     Function GetBytesCount() As Integer Implements INDCMessage.GetBytesCount
         Return 5

@@ -100,8 +100,7 @@ Public Structure TouchEvent
         ' becomes 14. Values beyond Int32 range throw OverflowException.
         Dim posX As Integer = BitConverter.ToSingle(NDCProtocol.ByteManipulator.ReverseBytes(bytes, start + 5, 4), 0)
         Dim posY As Integer = BitConverter.ToSingle(NDCProtocol.ByteManipulator.ReverseBytes(bytes, start + 9, 4), 0)
-        Dim e As New TouchEvent(p, i, posX, posY)
-        Return e
+        Return New TouchEvent(p, i, posX, posY)
     End Function
 #Region "INDCMessage"
     ''' <summary>

@@ -40,8 +40,7 @@ Public Structure TrackBallEvent
         Dim p As PointerAction = CType(bytes(start), PointerAction)
         Dim posX As Integer = BitConverter.ToInt32(NDCProtocol.ByteManipulator.ReverseBytes(bytes, start + 1, 4), 0)
         Dim posY As Integer = BitConverter.ToInt32(NDCProtocol.ByteManipulator.ReverseBytes(bytes, start + 5, 4), 0)
-        Dim e As New TrackBallEvent(p, posX, posY)
-        Return e
+        Return New TrackBallEvent(p, posX, posY)
     End Function
 #End Region
 #Region "INDCMessage"

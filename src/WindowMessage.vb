@@ -49,8 +49,7 @@ Public Structure WindowMessage
         If argLen > 0 Then
             Array.ConstrainedCopy(bytes, start + 1 + 4, arg, 0, argLen)
         End If
-        Dim e As New WindowMessage(bytes(start), arg)
-        Return e
+        Return New WindowMessage(bytes(start), arg)
     End Function
 #End Region
 #Region "INDCMessage"
