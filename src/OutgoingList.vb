@@ -26,7 +26,7 @@ Public MustInherit Class OutgoingList : Implements IOutgoingMessage
         For Each element In List
             ' Length is the UTF-8 byte count, so non-ASCII text is longer than its character
             ' count.
-            Dim tempBytes = ASCIIEncoding.UTF8.GetBytes(element) 'specific element line
+            Dim tempBytes = Encoding.UTF8.GetBytes(element) 'specific element line
             bytes.AddRange(BitConverter.GetBytes(tempBytes.Length)) 'add length of the line
             bytes.AddRange(tempBytes) 'add string bytes
         Next
